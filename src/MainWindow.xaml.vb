@@ -178,6 +178,11 @@ Public Class MainWindow
             .UpgradeSource = "Updater"
         End With
 
+        If appversion.TargetVersion Is Nothing Then
+            appversion.Status = "Couldn't get the latest version"
+            Exit Sub
+        End If
+
         blnUpgrade = IsUpgrade(InstalledVersion, appversion.TargetVersion)
 
 AllDone:
