@@ -101,9 +101,9 @@ Public Class MainWindow
 
         appversion.Status = "Downloading"
 
-        Await Generic.DownloadFileAsync("https://updates.example/stingray/download/stingray-portable-upgrade.zip", appversion.Location & "\stingray-portable-upgrade.zip")
-
         Try
+            Await Generic.DownloadFileAsync("https://updates.example/stingray/download/stingray-portable-upgrade.zip", appversion.Location & "\stingray-portable-upgrade.zip")
+
             While Process.GetProcessesByName("Stingray").Length > 0
                 Generic.ShowMessageBox("Please close Stingray to continue the upgrade")
             End While
