@@ -8,7 +8,7 @@ Imports System.Windows.Input
 
 Module Generic
 
-    Public Sub ShowMessageBox(strMessage As String)
+    Public Function ShowMessageBox(strMessage As String) As Task
         Dim msgBox = New MessageBox()
         msgBox.Title = "Stingray Updater"
         msgBox.Content = strMessage
@@ -16,8 +16,8 @@ Module Generic
 
         AddHandler msgBox.KeyDown, Sub(sender, e) If e.Key = Key.Enter Then msgBox.DialogResult = True
 
-        msgBox.ShowDialogAsync()
-    End Sub
+        Return msgBox.ShowDialogAsync()
+    End Function
 
 
     Public Async Function GetWebRequestAsync(url As String) As Task(Of String)

@@ -105,7 +105,7 @@ Public Class MainWindow
             Await Generic.DownloadFileAsync("https://updates.example/stingray/download/stingray-portable-upgrade.zip", appversion.Location & "\stingray-portable-upgrade.zip")
 
             While Process.GetProcessesByName("Stingray").Length > 0
-                Generic.ShowMessageBox("Please close Stingray to continue the upgrade")
+                Await Generic.ShowMessageBox("Please close Stingray to continue the upgrade")
             End While
 
             ZipFile.ExtractToDirectory(appversion.Location & "\stingray-portable-upgrade.zip", appversion.Location, True)
@@ -113,9 +113,9 @@ Public Class MainWindow
             appversion.Status = "Upgrade complete"
             btnUpgrade.IsEnabled = False
             WriteToWebLog(appversion)
-            Generic.ShowMessageBox("Upgrade complete")
+            Call Generic.ShowMessageBox("Upgrade complete")
         Catch ex As Exception
-            Generic.ShowMessageBox("Error upgrading!")
+            Call Generic.ShowMessageBox("Error upgrading!")
             appversion.Status = "Couldn't upgrade due to error"
         End Try
 
@@ -162,7 +162,7 @@ Public Class MainWindow
             If System.IO.File.Exists(strAppPath & "Stingray.exe") Then
                 appversion.Location = strAppPath
             Else
-                Generic.ShowMessageBox("Stingray was not found, can't upgrade!")
+                Call Generic.ShowMessageBox("Stingray was not found, can't upgrade!")
                 appversion.Status = "Stingray not found"
                 Exit Sub
             End If
