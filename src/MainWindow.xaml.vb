@@ -100,6 +100,7 @@ Public Class MainWindow
     Private Async Sub DownloadAndUnzip()
 
         appversion.Status = "Downloading"
+        btnUpgrade.IsEnabled = False
 
         Try
             Await Generic.DownloadFileAsync("https://updates.example/stingray/download/stingray-portable-upgrade.zip", appversion.Location & "\stingray-portable-upgrade.zip")
@@ -117,6 +118,7 @@ Public Class MainWindow
         Catch ex As Exception
             Call Generic.ShowMessageBox("Error upgrading!")
             appversion.Status = "Couldn't upgrade due to error"
+            btnUpgrade.IsEnabled = True
         End Try
 
     End Sub
