@@ -123,8 +123,8 @@ Public Class MainWindow
 
     End Sub
     Private Sub WriteToWebLog(details As StingrayVersion)
-        Generic.MakeWebCall("https://updates.example/stingray/php/adddownloadlog.php?username=" & details.Username & "&source=" & details.UpgradeSource & "&action=" & _
-                            "Upgraded Stingray" & "&hostname=" & details.Hostname & "&from=" & details.SourceVersion & "&to=" & details.TargetVersion)
+        Generic.MakeWebCall("https://updates.example/stingray/php/adddownloadlog.php?username=" & Uri.EscapeDataString(details.Username) & "&source=" & Uri.EscapeDataString(details.UpgradeSource) & "&action=" & _
+                            "Upgraded Stingray" & "&hostname=" & Uri.EscapeDataString(details.Hostname) & "&from=" & Uri.EscapeDataString(details.SourceVersion) & "&to=" & Uri.EscapeDataString(details.TargetVersion))
     End Sub
 
     Private Sub btnUpgrade_Click(sender As Object, e As RoutedEventArgs) Handles btnUpgrade.Click
