@@ -46,7 +46,7 @@ Module Generic
         Try
             Using client As HttpClient = New HttpClient()
                 client.Timeout = TimeSpan.FromMinutes(5)
-                Dim response As HttpResponseMessage = Await client.GetAsync(url)
+                Await client.GetAsync(url)
             End Using
         Catch ex As Exception
         End Try
@@ -61,20 +61,15 @@ Module Generic
                 ' overwritten.
                 response.EnsureSuccessStatusCode()
 
-                ' ContentLength is null when the server omits the header; -1 then marks the size
-                ' as unknown.
-                Dim total = If(response.Content.Headers.ContentLength, -1L)
                 Using stream = Await response.Content.ReadAsStreamAsync()
                     Using fs = File.Create(destination)
                         Dim buffer(8191) As Byte
-                        Dim read As Long = 0
                         Dim n As Integer
                         Do
                             n = Await stream.ReadAsync(buffer, 0, buffer.Length)
                             ' ReadAsync returns 0 only at end of stream.
                             If n = 0 Then Exit Do
                             Await fs.WriteAsync(buffer, 0, n)
-                            read += n
                         Loop
                     End Using
                 End Using
