@@ -135,7 +135,7 @@ Public Class MainWindow
 
         Dim strAppPath As String
         Dim execAssembly As [Assembly] = [Assembly].GetExecutingAssembly()
-        Dim ver = CType(execAssembly.GetCustomAttribute(GetType(AssemblyFileVersionAttribute)), AssemblyFileVersionAttribute)
+        Dim ver = execAssembly.GetCustomAttribute(Of AssemblyFileVersionAttribute)()
         strAppVersion = If(ver?.Version, "0.0.0.0")
 
         Title = "Stingray Updater v" & strAppVersion
